@@ -760,7 +760,7 @@ terr:
 
     Private Sub CleanMseSyncDB(ByVal idx As Integer)
         Try
-            ExecSp(WbConn(idx).Conn, "mseCleanSyncDb " & Format(DateAdd(DateInterval.Day, -WbConn(idx).pScanBackDays, Now), "yyyy-MM-dd"))
+            ExecSp(WbConn(idx).Conn, "mseCleanSyncDb", Format(DateAdd(DateInterval.Day, -WbConn(idx).pScanBackDays, Now), "yyyy-MM-dd"))
         Catch ex As Exception
             Call WriteLog("585 Unable to run mseCleanSyncDb", ex)
         End Try
