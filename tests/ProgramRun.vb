@@ -121,6 +121,11 @@ Public NotInheritable Class ProgramRun
         Return "file://./backofficestorage/" & relativePath
     End Function
 
+    ''' <summary>The file of a store URL.</summary>
+    Public Function PathOf(ByVal url As String) As String
+        Return Path.Combine(Store, url.Substring("file://./backofficestorage/".Length))
+    End Function
+
     ''' <summary>The property lines of an appointment from now + days, one hour long.</summary>
     Public Shared Function Meeting(ByVal uid As String, ByVal subject As String, ByVal days As Integer, ParamArray attendees() As String) As String()
         Dim start As Date = Date.UtcNow.Date.AddDays(days).AddHours(10)
