@@ -164,6 +164,8 @@ Namespace ADODB
         Private Rows As DataTable
         Private Position As Integer
         Private TableName As String
+        ''' <summary>The table's primary key columns, looked up once at the first write.</summary>
+        Private KeyColumns As List(Of String)
         ''' <summary>The item file of each row, for a recordset on the store.</summary>
         Private ItemFiles As List(Of String)
 
@@ -171,6 +173,7 @@ Namespace ADODB
                         Optional ByVal LockType As Integer = -1, Optional ByVal Options As Integer = -1)
             If ActiveConnection IsNot Nothing Then Me.ActiveConnection = ActiveConnection
             Position = 0
+            KeyColumns = Nothing
             If Me.ActiveConnection.IsStore Then
                 OpenStoreQuery(Source)
                 Return
@@ -266,18 +269,24 @@ Namespace ADODB
 
         ''' <summary>"key = @k1 AND ..." over the table's primary key, with the row's original values.</summary>
         Private Function KeyCondition(ByVal row As DataRow, ByVal cmdParameters As NpgsqlParameterCollection) As String
-            Dim parts As New List(Of String)
-            Using cmd As New NpgsqlCommand("SELECT a.attname FROM pg_index i JOIN pg_attribute a ON a.attrelid = i.indrelid AND a.attnum = ANY(i.indkey) " & _
-                                           "WHERE i.indrelid = @t::regclass AND i.indisprimary", ActiveConnection.Db)
-                cmd.Parameters.AddWithValue("t", TableName)
-                Using reader As NpgsqlDataReader = cmd.ExecuteReader()
-                    While reader.Read()
-                        parts.Add("""" & reader.GetString(0) & """ = @k" & parts.Count)
-                        Dim version As DataRowVersion = If(row.HasVersion(DataRowVersion.Original), DataRowVersion.Original, DataRowVersion.Current)
-                        cmdParameters.AddWithValue("k" & (parts.Count - 1), row(reader.GetString(0), version))
-                    End While
+            If KeyColumns Is Nothing Then
+                KeyColumns = New List(Of String)
+                Using cmd As New NpgsqlCommand("SELECT a.attname FROM pg_index i JOIN pg_attribute a ON a.attrelid = i.indrelid AND a.attnum = ANY(i.indkey) " & _
+                                               "WHERE i.indrelid = @t::regclass AND i.indisprimary", ActiveConnection.Db)
+                    cmd.Parameters.AddWithValue("t", TableName)
+                    Using reader As NpgsqlDataReader = cmd.ExecuteReader()
+                        While reader.Read()
+                            KeyColumns.Add(reader.GetString(0))
+                        End While
+                    End Using
                 End Using
-            End Using
+            End If
+            Dim parts As New List(Of String)
+            Dim version As DataRowVersion = If(row.HasVersion(DataRowVersion.Original), DataRowVersion.Original, DataRowVersion.Current)
+            For Each key As String In KeyColumns
+                parts.Add("""" & key & """ = @k" & parts.Count)
+                cmdParameters.AddWithValue("k" & (parts.Count - 1), row(key, version))
+            Next
             If parts.Count = 0 Then Throw New InvalidOperationException("Table " & TableName & " has no primary key")
             Return String.Join(" AND ", parts)
         End Function
@@ -365,7 +374,7 @@ Namespace ADODB
         End Sub
 
         Public Function Fields(ByVal Name As String) As Field
-            Return New Field(Function() Item.GetValue(Name), Sub(v) Item.SetValue(Name, v))
+            Return Item.Field(Name)
         End Function
 
         Public Sub DeleteRecord(Optional ByVal Source As String = "", Optional ByVal Async As Boolean = False)

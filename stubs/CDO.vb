@@ -105,7 +105,7 @@ Namespace CDO
         End Class
 
         Public Function Fields(ByVal Name As String) As Field
-            Return New Field(Function() Item.GetValue(Name), Sub(v) Item.SetValue(Name, v))
+            Return Item.Field(Name)
         End Function
 
         Public Property Subject As String

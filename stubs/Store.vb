@@ -73,6 +73,10 @@ Namespace ADODB
             End If
         End Sub
 
+        Friend Function Field(ByVal name As String) As Field
+            Return New Field(Function() GetValue(name), Sub(v) SetValue(name, v))
+        End Function
+
         Friend Sub Save()
             Dim lines As New List(Of String)
             For Each p As KeyValuePair(Of String, String) In Properties
