@@ -20,6 +20,10 @@ Public Class Form1
 
     Private WithEvents tmr As System.Timers.Timer
     ''' <summary>
+    ''' Held by a timer pass and by the scan button, so the two never use CalUser and WbConn at once.
+    ''' </summary>
+    Private ReadOnly PassLock As New Object
+    ''' <summary>
     ''' Seconds between timer ticks. The config file can override it.
     ''' </summary>
     Private tmrInterval As Integer = 10
@@ -296,9 +300,10 @@ terr:
 
             End With
         Catch e As Exception
-            ' Errors are logged here and not rethrown, so a Catch around an ExecSp call never sees
-            ' a failed procedure. In that case the result is 0.
+            ' Errors are logged here and rethrown, so the Catch around each ExecSp call handles a
+            ' failed procedure.
             WriteLog("174 Error calling stored procedurte: " & strProcName & "Params = " & cmdTemp.Parameters.Count.ToString, e)
+            Throw
 
         End Try
 
@@ -1735,15 +1740,18 @@ ignore:
                                         ' Mode 3 opens the item for reading and writing, so the
                                         ' changes can be saved back.
                                         rstMeeting.DataSource.Open(Url, , 3, , 0)
-                                        wasOpen = True
                                         ' Changes are saved only when the item at the stored URL
-                                        ' still has the task's UID.
+                                        ' still has the task's UID. Another item there counts as
+                                        ' not found.
                                         If rstMeeting.Fields("urn:schemas:calendar:uid").Value = Uid Then
+                                            wasOpen = True
                                             rstMeeting.Subject = Subject
                                             rstMeeting.StartTime = StartTime
                                             rstMeeting.EndTime = EndTime
                                             rstMeeting.TextBody = TaskBody
                                             rstMeeting.DataSource.Save()
+                                        Else
+                                            Throw New Exception("Item at URL has another UID")
                                         End If
 
                                     Catch exx As Exception
@@ -1754,6 +1762,8 @@ ignore:
                                             Call WriteLog("1220 Uidx, Subject " & userid.ToString & Subject)
                                         Else
                                             Call WriteLog("1220 Task not found in calander " & rs.Fields("TaskId").Value.ToString & " - " & Subject, exx)
+                                            ' The Catch below searches the calendar for the UID.
+                                            Throw
                                         End If
 
                                     Finally
@@ -1929,29 +1939,31 @@ ignore:
 
         ' The Exchange import runs first. It also opens ExConn, which ScanUser uses directly when
         ' SyncWbData asks for a scan.
-        Call SyncExData()
-        If DebugLevel > 20 Then
-            Call WriteLog("TUS Timer SyncEx completed", , 2)
-        End If
-        If Not WbConn Is Nothing Then
-            For i As Integer = 0 To UBound(WbConn)
-                If Not IsNothing(OpenWbConn(i)) Then
-                    Call SyncWbData(i)
-                    If DebugLevel > 20 Then
-                        Call WriteLog("TUS Timer WBDate completed", , 2)
+        SyncLock PassLock
+            Call SyncExData()
+            If DebugLevel > 20 Then
+                Call WriteLog("TUS Timer SyncEx completed", , 2)
+            End If
+            If Not WbConn Is Nothing Then
+                For i As Integer = 0 To UBound(WbConn)
+                    If Not IsNothing(OpenWbConn(i)) Then
+                        Call SyncWbData(i)
+                        If DebugLevel > 20 Then
+                            Call WriteLog("TUS Timer WBDate completed", , 2)
+                        End If
+
                     End If
+                Next
+            End If
 
-                End If
-            Next
-        End If
-
-        ' Clean-up runs once every CleanUpInterval ticks. With the defaults of 10 s and 100 ticks,
-        ' that is about every 1000 s plus the time the passes take.
-        ActivateCount += 1
-        If ActivateCount >= CleanUpInterval Then
-            ActivateCount = 0
-            Call CleanUpMain()
-        End If
+            ' Clean-up runs once every CleanUpInterval ticks. With the defaults of 10 s and 100 ticks,
+            ' that is about every 1000 s plus the time the passes take.
+            ActivateCount += 1
+            If ActivateCount >= CleanUpInterval Then
+                ActivateCount = 0
+                Call CleanUpMain()
+            End If
+        End SyncLock
 
         tmr.Enabled = True
         If DebugLevel > 20 Then
@@ -2105,28 +2117,37 @@ ignore:
     Private Sub Button1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button1.Click
         Dim StartScanTime, EndScanTime As Date
 
-        StartScanTime = TimeOfDay
-        Call WriteLog("Scanning startet " & Format(StartScanTime, "Short Time"))
+        ' A timer pass on a pool thread may hold the lock. DoEvents lets that pass write to the log
+        ' through Invoke while the click waits for it to end.
+        While Not Monitor.TryEnter(PassLock, 100)
+            Application.DoEvents()
+        End While
+        Try
+            StartScanTime = TimeOfDay
+            Call WriteLog("Scanning startet " & Format(StartScanTime, "Short Time"))
 
-        Call WriteLog("TUS : Scan all")
+            Call WriteLog("TUS : Scan all")
 
 
-        Call InitCalUser()
-        If Not IsNothing(CalUser) Then
-            For i As Integer = 0 To UBound(WbConn)
-                For userid As Integer = 0 To UBound(CalUser)
-                    If CalUser(userid).ConnId = i Then
-                        Call ScanUser(i, CalUser(userid).ResId)
-                    End If
+            Call InitCalUser()
+            If Not IsNothing(CalUser) Then
+                For i As Integer = 0 To UBound(WbConn)
+                    For userid As Integer = 0 To UBound(CalUser)
+                        If CalUser(userid).ConnId = i Then
+                            Call ScanUser(i, CalUser(userid).ResId)
+                        End If
+                    Next
                 Next
-            Next
-        End If
+            End If
 
 
-        EndScanTime = TimeOfDay
-        Call WriteLog("Scanning ended " & Format(EndScanTime, "Short Time"))
-        Call WriteLog("Scanning Done " & Format(EndScanTime, "Short Time") & " Time used : " & _
-                   TimeDiffString(StartScanTime, EndScanTime), , , 0)
+            EndScanTime = TimeOfDay
+            Call WriteLog("Scanning ended " & Format(EndScanTime, "Short Time"))
+            Call WriteLog("Scanning Done " & Format(EndScanTime, "Short Time") & " Time used : " & _
+                       TimeDiffString(StartScanTime, EndScanTime), , , 0)
+        Finally
+            Monitor.Exit(PassLock)
+        End Try
 
     End Sub
 End Class

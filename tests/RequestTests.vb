@@ -62,6 +62,21 @@ Public Class RequestTests
             Assert.Contains("urn:schemas:mailheader:subject=Moved job [WB]", File.ReadAllText(item))
             Assert.Single(Directory.GetFiles(Path.Combine(run.Store, Calendar)))
             Assert.Single(Text.RegularExpressions.Regex.Matches(run.Log(), "1194 Unable to access users Imailbox \(bob@a.test\)"))
+
+            ' The stored URL no longer opens: the appointment is found by its UID.
+            Dim moved As String = Path.Combine(run.Store, Calendar, "moved.EML")
+            File.Move(item, moved)
+            run.Sql("UPDATE Task SET subject = 'Found job' WHERE TaskId = 1; INSERT INTO MseTask (MseTaskType, ResId, TaskId) VALUES (5, 10, 1)")
+            WaitRequestsDone(run)
+            Assert.Contains("urn:schemas:mailheader:subject=Found job [WB]", File.ReadAllText(moved))
+
+            ' Another item at the stored URL and none with the UID: a new appointment is written.
+            File.Delete(moved)
+            run.Item(Calendar & Path.GetFileName(item), ProgramRun.Meeting("OTHER", "Dentist", 1))
+            run.Sql("INSERT INTO MseTask (MseTaskType, ResId, TaskId) VALUES (5, 10, 1)")
+            WaitRequestsDone(run)
+            Assert.Contains("urn:schemas:mailheader:subject=Dentist", File.ReadAllText(item))
+            Assert.Contains("urn:schemas:mailheader:subject=Found job [WB]", File.ReadAllText(run.PathOf(CStr(run.Sql("SELECT MseURL FROM TaskRes WHERE TaskId = 1")))))
         End Using
     End Sub
 
@@ -89,6 +104,8 @@ Public Class RequestTests
             Dim tagged As String = run.Item(Calendar & "t.EML", ProgramRun.Meeting("T", "Booked job [WB]", 1))
             Dim own As String = run.Item(Calendar & "o.EML", ProgramRun.Meeting("O", "Dentist", 1))
             Dim registration As String = run.Item(Calendar & "WorkBookEventItem1.EML", "urn:schemas:mailheader:subject=event sink")
+            run.User(11, "bob@a.test")
+            Dim bobs As String = run.Item("a.test/MBX/bob/Calendar/t.EML", ProgramRun.Meeting("T2", "Bob's job [WB]", 1))
             Booking(run, 1, 10, "Booked job", uid:="T", url:=tagged)
             Booking(run, 2, 10, "Imported", origin:="MSE", uid:="I", url:="file://./backofficestorage/i.EML")
             run.Sql("INSERT INTO MseTask (MseTaskType, ResId) VALUES (2, 10)")
@@ -99,6 +116,12 @@ Public Class RequestTests
             Assert.True(File.Exists(run.PathOf(own)))
             Assert.Equal(1L, run.Sql("SELECT count(*) FROM TaskRes WHERE TaskId = 1 AND MseUID IS NULL AND MseURL IS NULL"))
             Assert.Equal(0L, run.Sql("SELECT count(*) FROM Task WHERE TaskId = 2"))
+
+            ' A failed database delete leaves the calendar untouched.
+            run.Sql("ALTER FUNCTION mseDelUser RENAME TO mseDelUserGone; INSERT INTO MseTask (MseTaskType, ResId) VALUES (2, 11)")
+            WaitRequestsDone(run)
+            Assert.True(File.Exists(run.PathOf(bobs)))
+            Assert.Contains("963 Error deleting user Exchange tasks", run.Log())
         End Using
     End Sub
 
