@@ -254,7 +254,7 @@ terr:
                 If Not IsNothing(P16) Then .Parameters.Item(16).Value = P16
                 If Not IsNothing(P17) Then .Parameters.Item(17).Value = P17
                 If Not IsNothing(P18) Then .Parameters.Item(18).Value = P18
-                If Not IsNothing(P19) Then .Parameters.Item(18).Value = P19
+                If Not IsNothing(P19) Then .Parameters.Item(19).Value = P19
                 If Not IsNothing(P20) Then .Parameters.Item(20).Value = P20
                 If Not IsNothing(P21) Then .Parameters.Item(21).Value = P21
                 If Not IsNothing(P22) Then .Parameters.Item(22).Value = P22
@@ -836,6 +836,7 @@ terr:
                 Call WriteLog("573 Error reading config file", ex)
                 End
             End Try
+            FileClose(1)
 
             If Len(CdoLibrary) = 0 Then
                 Call WriteLog("707 'CDOLibrary' not in config file")
@@ -911,6 +912,7 @@ terr:
                     End With
                 Else
                     Call WriteLog("626 Invalid resource id supplied for scan: " & Resid.ToString)
+                    UserRs.Close()
                     Exit Sub
                 End If
 
@@ -1137,6 +1139,7 @@ terr:
 
             rstWork.Close()
             rstWork = Nothing
+            rstTemp.Close()
 
         Catch ex As Exception
             Call WriteLog("778 Unable to scan Exchange appointments for " & Resid, ex)
@@ -2070,6 +2073,7 @@ ignore:
                     ' A failed open puts the row on the delete list. Rows that open are left
                     ' alone.
                     rec.Open(rst.Fields("MseURL").Value)
+                    rec.Close()
                 Catch exa As Exception
                     If i > UBound(delete1) Then
                         ' The list grows in steps of 100.
