@@ -588,10 +588,9 @@ terr:
 
                 ' open file for debug
 
-                Dim a As String = LogFileName
                 ' File number 2 is fixed here, and OnStart uses number 1 for the config file.
                 ' Failures in file logging are ignored.
-                FileOpen(2, a, OpenMode.Append)
+                FileOpen(2, LogFileName, OpenMode.Append)
                 b = Version & "/" & Format(Now, "yyyy-MM-dd HH:mm:ss") & ": " & Msg
 
                 If Not (e Is Nothing) Then
@@ -1593,8 +1592,7 @@ ignore:
                                     End Try
                                 Else
                                     ' Throw new error
-                                    Dim ex1 As New Exception("Dummy")
-                                    Throw ex1
+                                    Throw New Exception("Dummy")
                                 End If
                             Catch ex As Exception
                                 ' Cannot open record, alias or by url .....
@@ -2053,7 +2051,6 @@ ignore:
     ''' </summary>
     Sub wbCleanup(ByVal dbidx As Integer)
 
-        Dim app As New CDO.Appointment
         Dim i As Long
         Dim delete1() As stDelRec
         Dim rst As New ADODB.Recordset()
