@@ -1205,7 +1205,7 @@ terr:
                 If DebugLevel > 20 Then
                     Call WriteLog("SyncExData")
                 End If
-                rs.Open("SELECT * FROM wbExchangeSyncIn WHERE Status = 0", ExConn, 2, 2, 1) 'CursorTypeEnum.adOpenDynamic, LockTypeEnum.adLockPessimistic, CommandTypeEnum.adCmdText
+                rs.Open("SELECT * FROM wbExchangeSyncIn WHERE Status = 0", ExConn, ADODB.CursorTypeEnum.adOpenDynamic, 2, 1) 'LockTypeEnum.adLockPessimistic, CommandTypeEnum.adCmdText
                 While Not rs.EOF
                     uid = ""
                     Subject = ""
@@ -1495,7 +1495,7 @@ ignore:
             rs = New ADODB.Recordset
             ' Only pending requests (status 0) are read. MseTaskType selects the action in the
             ' Select below.
-            rs.Open("SELECT * FROM MseTask WHERE MseTaskStatus = 0", WbConn(Idx).Conn, 2, 3, 1)  'CursorTypeEnum.adOpenDynamic, LockTypeEnum.adLockOptimistic, cmdText
+            rs.Open("SELECT * FROM MseTask WHERE MseTaskStatus = 0", WbConn(Idx).Conn, ADODB.CursorTypeEnum.adOpenDynamic, 3, 1)  'LockTypeEnum.adLockOptimistic, cmdText
 
             Uid = ""
             Url = ""
@@ -2063,7 +2063,7 @@ ignore:
         Try
             ReDim delete1(100)
             rst.Open("SELECT ResId, MseURL, MseUID FROM dbo.TaskRes WHERE Origin = 'MSE' AND MseUID IS NOT NULL", _
-                    WbConn(dbidx).Conn, 2, 2, 1)  'CursorTypeEnum.adOpenDynamic, LockTypeEnum.adLockPessimistic, cmdText
+                    WbConn(dbidx).Conn, ADODB.CursorTypeEnum.adOpenDynamic, 2, 1)  'LockTypeEnum.adLockPessimistic, cmdText
             While Not rst.EOF
                 Try
                     rec = New ADODB.Record
