@@ -20,7 +20,7 @@ Partial Class Form1
     <System.Diagnostics.DebuggerStepThrough()> _
     Private Sub InitializeComponent()
         Me.rtb = New System.Windows.Forms.RichTextBox()
-        Me.Button1 = New System.Windows.Forms.Button()
+        Me.ScanAllButton = New System.Windows.Forms.Button()
         Me.SuspendLayout()
         '
         'rtb
@@ -31,21 +31,21 @@ Partial Class Form1
         Me.rtb.TabIndex = 0
         Me.rtb.Text = ""
         '
-        'Button1
+        'ScanAllButton
         '
-        Me.Button1.Location = New System.Drawing.Point(510, 472)
-        Me.Button1.Name = "Button1"
-        Me.Button1.Size = New System.Drawing.Size(144, 23)
-        Me.Button1.TabIndex = 1
-        Me.Button1.Text = "Scan all users"
-        Me.Button1.UseVisualStyleBackColor = True
+        Me.ScanAllButton.Location = New System.Drawing.Point(510, 472)
+        Me.ScanAllButton.Name = "ScanAllButton"
+        Me.ScanAllButton.Size = New System.Drawing.Size(144, 23)
+        Me.ScanAllButton.TabIndex = 1
+        Me.ScanAllButton.Text = "Scan all users"
+        Me.ScanAllButton.UseVisualStyleBackColor = True
         '
         'Form1
         '
         Me.AutoScaleDimensions = New System.Drawing.SizeF(6.0!, 13.0!)
         Me.AutoScaleMode = System.Windows.Forms.AutoScaleMode.Font
         Me.ClientSize = New System.Drawing.Size(735, 503)
-        Me.Controls.Add(Me.Button1)
+        Me.Controls.Add(Me.ScanAllButton)
         Me.Controls.Add(Me.rtb)
         Me.Name = "Form1"
         Me.Text = "Form1"
@@ -53,6 +53,6 @@ Partial Class Form1
 
     End Sub
     Friend WithEvents rtb As System.Windows.Forms.RichTextBox
-    Friend WithEvents Button1 As System.Windows.Forms.Button
+    Friend WithEvents ScanAllButton As System.Windows.Forms.Button
 
 End Class

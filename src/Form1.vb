@@ -556,7 +556,7 @@ terr:
 
     Private Sub WriteLog(ByVal Msg As String, Optional ByVal e As System.Exception = Nothing, Optional ByVal Level As Integer = 1, Optional ByVal DbId As Integer = -1)
 
-        Dim b As String, Desc As String
+        Dim LogLine As String, Desc As String
         Dim WinCallBack As TextCallback
 
         Desc = ""
@@ -568,17 +568,17 @@ terr:
             Me.Invoke(WinCallBack, New Object() {Msg, e, Level, DbId})
         Else
 
-            b = Version & "/" & Format(Now, "yyyy-MM-dd HH:mm:ss") & ": " & Msg
+            LogLine = Version & "/" & Format(Now, "yyyy-MM-dd HH:mm:ss") & ": " & Msg
             If Not (e Is Nothing) Then
-                b += " (" & e.Message & ")"
+                LogLine += " (" & e.Message & ")"
                 Desc = e.Message
             End If
 
-            b = b & vbCrLf
+            LogLine = LogLine & vbCrLf
 
             ' The newest entry goes on top. Above 32000 characters the box keeps only the first
             ' 10000, which are the newest.
-            rtb.Text = b & rtb.Text
+            rtb.Text = LogLine & rtb.Text
 
             If rtb.TextLength > 32000 Then
                 rtb.Text = Mid(rtb.Text, 1, 10000)
@@ -591,16 +591,16 @@ terr:
                 ' File number 2 is fixed here, and OnStart uses number 1 for the config file.
                 ' Failures in file logging are ignored.
                 FileOpen(2, LogFileName, OpenMode.Append)
-                b = Version & "/" & Format(Now, "yyyy-MM-dd HH:mm:ss") & ": " & Msg
+                LogLine = Version & "/" & Format(Now, "yyyy-MM-dd HH:mm:ss") & ": " & Msg
 
                 If Not (e Is Nothing) Then
-                    b += " (" & e.Message & ")"
+                    LogLine += " (" & e.Message & ")"
                     Desc = e.Message
                 End If
 
                 Try
                     ' WriteLine puts the string in double quotes.
-                    WriteLine(2, Now() & " - " & b)
+                    WriteLine(2, Now() & " - " & LogLine)
                     FileClose(2)
                 Catch ex As Exception
                 End Try
@@ -1410,8 +1410,8 @@ ignore:
             End Try
 
             Try
-                Dim param1 As String
-                param1 = "UPDATE TaskRes " & _
+                Dim strSql As String
+                strSql = "UPDATE TaskRes " & _
                         "SET    MseUID = NULL, " & _
                         "       MseURL = NULL " & _
                         "FROM   TaskRes " & _
@@ -1421,7 +1421,7 @@ ignore:
                         "WHERE  ResId = " & ResId.ToString & _
                         " AND    ( MseUID IS NOT NULL OR MseURL IS NOT NULL ) "
 
-                WbConn(dbidx).Conn.Execute(param1, , 1)
+                WbConn(dbidx).Conn.Execute(strSql, , 1)
 
             Catch ex As Exception
                 Call WriteLog("1020 Unable to reset URL/UID on user tasks - (" & ResId & ")", ex)
@@ -1836,13 +1836,13 @@ ignore:
 
                                 ' Get appointment UID and URL to mark the Task
                                 Try
-                                    Dim rs1 As New ADODB.Record
-                                    rs1.Open(rstMeeting.DataSource.SourceURL)
+                                    Dim recNew As New ADODB.Record
+                                    recNew.Open(rstMeeting.DataSource.SourceURL)
 
 
                                     ' The new UID and URL are stored on the booking, so later
                                     ' updates and deletes can find this appointment.
-                                    Call ExecSp(WbConn(Idx).Conn, "mseMarkTask", rs.Fields("TaskId").Value, rs.Fields("ResId").Value, rs1.Fields("urn:schemas:calendar:uid").Value, rstMeeting.DataSource.SourceURL)
+                                    Call ExecSp(WbConn(Idx).Conn, "mseMarkTask", rs.Fields("TaskId").Value, rs.Fields("ResId").Value, recNew.Fields("urn:schemas:calendar:uid").Value, rstMeeting.DataSource.SourceURL)
 
                                 Catch exx As Exception
                                     ' Log error
@@ -2052,7 +2052,7 @@ ignore:
     Sub wbCleanup(ByVal dbidx As Integer)
 
         Dim i As Long
-        Dim delete1() As stDelRec
+        Dim DeleteList() As stDelRec
         Dim rst As New ADODB.Recordset()
         Dim rec As ADODB.Record
 
@@ -2061,7 +2061,7 @@ ignore:
         End If
 
         Try
-            ReDim delete1(100)
+            ReDim DeleteList(100)
             rst.Open("SELECT ResId, MseURL, MseUID FROM dbo.TaskRes WHERE Origin = 'MSE' AND MseUID IS NOT NULL", _
                     WbConn(dbidx).Conn, ADODB.CursorTypeEnum.adOpenDynamic, 2, 1)  'LockTypeEnum.adLockPessimistic, cmdText
             While Not rst.EOF
@@ -2072,11 +2072,11 @@ ignore:
                     rec.Open(rst.Fields("MseURL").Value)
                     rec.Close()
                 Catch exa As Exception
-                    If i > UBound(delete1) Then
+                    If i > UBound(DeleteList) Then
                         ' The list grows in steps of 100.
-                        ReDim Preserve delete1(UBound(delete1) + 100)
+                        ReDim Preserve DeleteList(UBound(DeleteList) + 100)
                     End If
-                    With delete1(i)
+                    With DeleteList(i)
                         .MseUID = rst.Fields("MseUID").Value
                         .MseURL = rst.Fields("MseURL").Value
                         .ResId = rst.Fields("ResId").Value
@@ -2094,8 +2094,8 @@ ignore:
             ' the open cursor.
             For n As Long = 0 To i - 1
                 Try
-                    Call ExecSp(WbConn(dbidx).Conn, "MseDelTask", delete1(n).ResId, delete1(n).MseUID)
-                    Call WriteLog("1473 Task deleted (" & delete1(n).ResId & " - " & delete1(n).MseURL & ")")
+                    Call ExecSp(WbConn(dbidx).Conn, "MseDelTask", DeleteList(n).ResId, DeleteList(n).MseUID)
+                    Call WriteLog("1473 Task deleted (" & DeleteList(n).ResId & " - " & DeleteList(n).MseURL & ")")
 
                 Catch xx As Exception
                     Call WriteLog("1475 Unable to delete task", xx)
@@ -2115,7 +2115,7 @@ ignore:
     ''' Manual scan of all users in every database. It runs on the UI thread, so the form does not
     ''' respond until it ends. The final summary goes to the log of database 0.
     ''' </summary>
-    Private Sub Button1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button1.Click
+    Private Sub ScanAllButton_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ScanAllButton.Click
         Dim StartScanTime, EndScanTime As Date
 
         ' A timer pass on a pool thread may hold the lock. DoEvents lets that pass write to the log
